@@ -18,28 +18,19 @@ static char *trim(char *s)
     return s;
 }
 
-static unsigned copy_out(const char *value, char *out, unsigned size)
-{
-    size_t n = strlen(value);
-    if (size == 0) return 0;
-    if (n > size - 1) n = size - 1;
-    memcpy(out, value, n);
-    out[n] = '\0';
-    return (unsigned)n;
-}
-
 unsigned GetPrivateProfileStringA(const char *app, const char *key, const char *def,
                                   char *out, unsigned size, const char *file)
 {
-    char path[4096], line[4096], found[4096], *p, *eq;
-    int in_section = 0, have = 0;
+    char path[4096], line[4096], fallback[4096], *p, *eq, *value = NULL;
+    int in_section = 0;
+    size_t n;
     FILE *f;
 
     snprintf(path, sizeof path, "%s", file);
     for (p = path; *p; p++) if (*p == '\\') *p = '/';
     f = fopen(path, "r");
     if (f) {
-        while (!have && fgets(line, sizeof line, f)) {
+        while (!value && fgets(line, sizeof line, f)) {
             p = trim(line);
             if (*p == '[') {
                 eq = strchr(p, ']');
@@ -47,18 +38,19 @@ unsigned GetPrivateProfileStringA(const char *app, const char *key, const char *
                 in_section = strcasecmp(trim(p + 1), app) == 0;
             } else if (in_section && (eq = strchr(p, '=')) != NULL) {
                 *eq = '\0';
-                if (strcasecmp(trim(p), key) == 0) {
-                    snprintf(found, sizeof found, "%s", trim(eq + 1));
-                    have = 1;
-                }
+                if (strcasecmp(trim(p), key) == 0) value = trim(eq + 1);
             }
         }
         fclose(f);
     }
-    if (!have) {
-        snprintf(found, sizeof found, "%s", def ? def : "");
-        p = trim(found);
-        memmove(found, p, strlen(p) + 1);
+    if (!value) {
+        snprintf(fallback, sizeof fallback, "%s", def ? def : "");
+        value = trim(fallback);
     }
-    return copy_out(found, out, size);
+    if (size == 0) return 0;
+    n = strlen(value);
+    if (n > size - 1) n = size - 1;
+    memcpy(out, value, n);
+    out[n] = '\0';
+    return (unsigned)n;
 }
