@@ -22,14 +22,17 @@ Public Class PingTrayTests
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        If App IsNot Nothing AndAlso Not App.HasExited Then App.Kill()
-        If App IsNot Nothing Then App.WaitForExit()
+        If App IsNot Nothing Then
+            If Not App.HasExited Then App.Kill()
+            App.WaitForExit()
+        End If
         Directory.Delete(Root, True)
     End Sub
 
-    '指定したiniでPingTrayを起動する(noEchoのときはエコーに応えないネットワーク名前空間で)
+    'LOGDIRとTARGET=127.0.0.1の前にiniの行を置いてPingTrayを起動する(キーが重複したときは最初の値が読まれる)。
+    'noEchoのときはエコーに応えないネットワーク名前空間で
     Private Sub Start(ByVal ini As String, Optional ByVal noEcho As Boolean = False)
-        File.WriteAllText(Root & "/PingTray.ini", "[PingTray]" & vbLf & ini & vbLf)
+        File.WriteAllText(Root & "/PingTray.ini", "[PingTray]" & vbLf & ini & vbLf & "LOGDIR=" & LogDir & vbLf & "TARGET=127.0.0.1" & vbLf)
         '出力はapp.logへ(テストホストの出力につなぐと、読まれないまま詰まって次の起動が止まる)
         Dim command = "exec " & If(noEcho, "unshare -n sh -c 'ip link set lo up; sysctl -qw net.ipv4.icmp_echo_ignore_all=1; exec " & RunScript & "'", RunScript) & " > app.log 2>&1"
         App = Process.Start(New ProcessStartInfo("bash", "-c """ & command & """") With {.UseShellExecute = False, .WorkingDirectory = Root})
@@ -62,10 +65,13 @@ Public Class PingTrayTests
             Select(Function(l) l.Split("="c)).ToDictionary(Function(kv) kv(0), Function(kv) CInt(kv(1)))
     End Function
 
-    '押したキーは放す前に窓が閉じても離される(key --windowだと放す側がBadWindowで失われ、キーが押されたままになる)
-    Private Shared Sub PressKeys(ByVal window As String, ByVal keys As String)
-        Sh("xdotool windowactivate --sync " & window & " key " & keys)
-    End Sub
+    'メッセージボックスを待ってキーで答える。押したキーは窓が閉じても離される
+    '(key --windowだと放す側がBadWindowで失われ、キーが押されたままになる)
+    Private Shared Function Answer(ByVal keys As String) As Boolean
+        If Not WaitFor(Function() Shown("PingTray") <> "") Then Return False
+        Sh("xdotool windowactivate --sync " & Shown("PingTray") & " key " & keys)
+        Return True
+    End Function
 
     Private Shared Sub DoubleClickTrayIcon()
         Thread.Sleep(1000)
@@ -73,8 +79,8 @@ Public Class PingTrayTests
         Sh("xdotool mousemove " & (panel("X") + panel("WIDTH") - 8) & " " & (panel("Y") + panel("HEIGHT") \ 2) & " click --repeat 2 --delay 80 1")
     End Sub
 
-    Private Function StartShown() As String
-        Start("LOGDIR=" & LogDir & vbLf & "TARGET=127.0.0.1")
+    Private Function StartShown(Optional ByVal ini As String = "") As String
+        Start(ini)
         Assert.True(WaitFor(Function() Shown("127.0.0.1") <> ""), "the form titled 127.0.0.1 did not show")
         Thread.Sleep(1000)
         Return Shown("127.0.0.1")
@@ -90,10 +96,8 @@ Public Class PingTrayTests
     <Fact>
     Public Sub BadSettingsShowAMessageAndEndBeforeLogging()
         For Each bad In {"LOGDIR=" & Root & "/missing/", "INTERVAL=0", "TIMEOUT=0", "LOGDAY=0", "LOGINT=0"}
-            'キーが重複したときは最初の値が読まれる
-            Start(bad & vbLf & "LOGDIR=" & LogDir & vbLf & "TARGET=127.0.0.1")
-            Assert.True(WaitFor(Function() Shown("PingTray") <> ""), "no message for " & bad)
-            PressKeys(Shown("PingTray"), "Return")
+            Start(bad)
+            Assert.True(Answer("Return"), "no message for " & bad)
             Assert.True(App.WaitForExit(10000), "still running after the message for " & bad)
             Assert.Empty(Directory.GetDirectories(Root, "*", SearchOption.AllDirectories).Where(Function(d) d <> Root & "/logs"))
         Next
@@ -101,7 +105,7 @@ Public Class PingTrayTests
 
     <Fact>
     Public Sub EachFailedPingAppendsAShiftJisRow()
-        Start("LOGDIR=" & LogDir & vbLf & "TARGET=127.0.0.1" & vbLf & "INTERVAL=1" & vbLf & "TIMEOUT=200", noEcho:=True)
+        Start("INTERVAL=1" & vbLf & "TIMEOUT=200", noEcho:=True)
         Dim csv = TodayDir & "/" & Now.ToString("yyyyMMdd") & ".csv"
         Assert.True(WaitFor(Function() File.Exists(csv) AndAlso File.ReadAllLines(csv).Length >= 2), "fewer than two rows")
         For Each row In File.ReadAllLines(csv, Encoding.GetEncoding("shift_jis"))
@@ -116,8 +120,7 @@ Public Class PingTrayTests
             Directory.CreateDirectory(LogDir & name)
         Next
         File.WriteAllText(LogDir & "PingTray_" & day(31) & "/" & day(31) & ".csv", "")
-        Start("LOGDIR=" & LogDir & vbLf & "TARGET=127.0.0.1" & vbLf & "LOGDAY=30" & vbLf & "LOGINT=1")
-        Assert.True(WaitFor(Function() Shown("127.0.0.1") <> ""))
+        StartShown("LOGDAY=30" & vbLf & "LOGINT=1")
         Assert.False(Directory.Exists(LogDir & "PingTray_" & day(31)))
         Assert.True(Directory.Exists(LogDir & "PingTray_" & day(30)))
         Assert.True(Directory.Exists(LogDir & "Backup_" & day(31)))
@@ -148,13 +151,11 @@ Public Class PingTrayTests
     Public Sub CloseAsksFirstWithCancelAsDefault()
         Dim form = StartShown()
         Sh("xdotool mousemove --window " & form & " 100 12 click 1")
-        Assert.True(WaitFor(Function() Shown("PingTray") <> ""), "no question")
-        PressKeys(Shown("PingTray"), "Return")
+        Assert.True(Answer("Return"), "no question")
         Assert.True(WaitFor(Function() Shown("PingTray") = ""))
         Assert.Equal(form, Shown("127.0.0.1"))
         Sh("xdotool mousemove --window " & form & " 100 12 click 1")
-        Assert.True(WaitFor(Function() Shown("PingTray") <> ""), "no question")
-        PressKeys(Shown("PingTray"), "Left Return")
+        Assert.True(Answer("Left Return"), "no question")
         Assert.True(WaitFor(Function() Shown("127.0.0.1") = ""), "OK did not close the form")
     End Sub
 
