@@ -162,16 +162,22 @@ Public Class PingTray
 
         'Pingを実行
         Dim ping As System.Net.NetworkInformation.Ping = New System.Net.NetworkInformation.Ping
-        ' Send blocks the UI thread until a reply arrives or OptionTimeout milliseconds pass.
-        Dim reply As PingReply = ping.Send(OptionTarget, OptionTimeout)
+        ' Send blocks the UI thread until a reply arrives or OptionTimeout milliseconds pass. A
+        ' TARGET name that cannot be resolved throws instead, and is logged with status Unknown.
+        Dim status As IPStatus = IPStatus.Unknown
+        Try
+            status = ping.Send(OptionTarget, OptionTimeout).Status
+        Catch ex As PingException
+        Catch ex As System.Net.Sockets.SocketException
+        End Try
 
         'ステータスをチェックし、エラーがある場合はログに追加
-        If reply.Status <> IPStatus.Success Then
+        If status <> IPStatus.Success Then
             'ログファイルに書き込み
             Dim fs As New StreamWriter(OptionLogDir & "PingTray_" & Now.ToString("yyyyMMdd") & "\" & Now.ToString("yyyyMMdd") & ".csv", True, System.Text.Encoding.GetEncoding("shift_jis"))
             ' Each failure appends one Shift_JIS row of quoted fields: date, time, target, status
             ' name and description.
-            fs.WriteLine(Chr(34) & Now.ToString("yyyy/MM/dd") & Chr(34) & "," & Chr(34) & Now.ToString("HH:mm:ss") & Chr(34) & "," & Chr(34) & OptionTarget & Chr(34) & "," & Chr(34) & reply.Status.ToString & Chr(34) & "," & Chr(34) & PingDescription(reply.Status.ToString) & Chr(34))
+            fs.WriteLine(Chr(34) & Now.ToString("yyyy/MM/dd") & Chr(34) & "," & Chr(34) & Now.ToString("HH:mm:ss") & Chr(34) & "," & Chr(34) & OptionTarget & Chr(34) & "," & Chr(34) & status.ToString & Chr(34) & "," & Chr(34) & PingDescription(status.ToString) & Chr(34))
             fs.Close()
         End If
 

@@ -111,6 +111,10 @@ Public Class PingTrayTests
         For Each row In File.ReadAllLines(csv, Encoding.GetEncoding("shift_jis"))
             Assert.Matches("^""" & Now.ToString("yyyy/MM/dd") & """,""\d\d:\d\d:\d\d"",""127\.0\.0\.1"",""TimedOut"",""要求がタイムアウトしました""$", row)
         Next
+        App.Kill()
+        '名前を解決できないTARGETも失敗として記録し、止まらない
+        Start("TARGET=nohost.invalid", noEcho:=True)
+        Assert.True(WaitFor(Function() File.ReadAllLines(csv).Count(Function(r) r.Contains("""nohost.invalid"",""Unknown"",""Unknown""")) >= 2), "no two rows for nohost.invalid")
     End Sub
 
     <Fact>
