@@ -158,7 +158,10 @@ Public Class PingTray
     Private Sub ExecPing()
 
         'フォルダの作成
-        Directory.CreateDirectory(OptionLogDir & "PingTray_" & Now.ToString("yyyyMMdd"))
+        ' The folder and file are named for the day the ping starts, so a ping that ends after
+        ' midnight still writes into the folder made here.
+        Dim today As String = Now.ToString("yyyyMMdd")
+        Directory.CreateDirectory(OptionLogDir & "PingTray_" & today)
 
         'Pingを実行
         Dim ping As System.Net.NetworkInformation.Ping = New System.Net.NetworkInformation.Ping
@@ -174,7 +177,7 @@ Public Class PingTray
         'ステータスをチェックし、エラーがある場合はログに追加
         If status <> IPStatus.Success Then
             'ログファイルに書き込み
-            Dim fs As New StreamWriter(OptionLogDir & "PingTray_" & Now.ToString("yyyyMMdd") & "\" & Now.ToString("yyyyMMdd") & ".csv", True, System.Text.Encoding.GetEncoding("shift_jis"))
+            Dim fs As New StreamWriter(OptionLogDir & "PingTray_" & today & "\" & today & ".csv", True, System.Text.Encoding.GetEncoding("shift_jis"))
             ' Each failure appends one Shift_JIS row of quoted fields: date, time, target, status
             ' name and description.
             fs.WriteLine(Chr(34) & Now.ToString("yyyy/MM/dd") & Chr(34) & "," & Chr(34) & Now.ToString("HH:mm:ss") & Chr(34) & "," & Chr(34) & OptionTarget & Chr(34) & "," & Chr(34) & status.ToString & Chr(34) & "," & Chr(34) & PingDescription(status.ToString) & Chr(34))

@@ -30,11 +30,11 @@ Public Class PingTrayTests
     End Sub
 
     'LOGDIRとTARGET=127.0.0.1の前にiniの行を置いてPingTrayを起動する(キーが重複したときは最初の値が読まれる)。
-    'noEchoのときはエコーに応えないネットワーク名前空間で
-    Private Sub Start(ByVal ini As String, Optional ByVal noEcho As Boolean = False)
+    'noEchoのときはエコーに応えないネットワーク名前空間で、zoneのときはそのタイムゾーンファイルで
+    Private Sub Start(ByVal ini As String, Optional ByVal noEcho As Boolean = False, Optional ByVal zone As String = "")
         File.WriteAllText(Root & "/PingTray.ini", "[PingTray]" & vbLf & ini & vbLf & "LOGDIR=" & LogDir & vbLf & "TARGET=127.0.0.1" & vbLf)
         '出力はapp.logへ(テストホストの出力につなぐと、読まれないまま詰まって次の起動が止まる)
-        Dim command = "exec " & If(noEcho, "unshare -n sh -c 'ip link set lo up; sysctl -qw net.ipv4.icmp_echo_ignore_all=1; exec " & RunScript & "'", RunScript) & " > app.log 2>&1"
+        Dim command = If(zone = "", "", "TZ=" & zone & " ") & "exec " & If(noEcho, "unshare -n sh -c 'ip link set lo up; sysctl -qw net.ipv4.icmp_echo_ignore_all=1; exec " & RunScript & "'", RunScript) & " > app.log 2>&1"
         App = Process.Start(New ProcessStartInfo("bash", "-c """ & command & """") With {.UseShellExecute = False, .WorkingDirectory = Root})
     End Sub
 
@@ -115,6 +115,14 @@ Public Class PingTrayTests
         '名前を解決できないTARGETも失敗として記録し、止まらない
         Start("TARGET=nohost.invalid", noEcho:=True)
         Assert.True(WaitFor(Function() File.ReadAllLines(csv).Count(Function(r) r.Contains("""nohost.invalid"",""Unknown"",""Unknown""")) >= 2), "no two rows for nohost.invalid")
+        App.Kill()
+        'タイムアウトを待つ間に日付が変わっても(ここでは-14時から+14時へ移るタイムゾーン)、始めた日のフォルダに書く
+        Dim change = Date.UtcNow.AddSeconds(6)
+        File.WriteAllText(Root & "/zone", "Zone Test -14:00 - AAA " & change.ToString("yyyy MMM dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "u" & vbLf & " 14:00 - BBB" & vbLf)
+        Sh("zic -d " & Root & " " & Root & "/zone")
+        Start("TIMEOUT=10000", noEcho:=True, zone:=Root & "/Test")
+        Dim day = change.AddHours(-14).ToString("yyyyMMdd")
+        Assert.True(WaitFor(Function() File.Exists(LogDir & "PingTray_" & day & "/" & day & ".csv")), "no row in the folder of the day the ping started")
     End Sub
 
     <Fact>
