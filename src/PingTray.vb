@@ -225,7 +225,7 @@ Public Class PingTray
                     '右8文字が数値であることを確認
                     If IsNumeric(Microsoft.VisualBasic.Right(filename, 8)) Then
                         '本日からOptionLogDay前の日付が、フォルダの"PingTray_YYYYMMDD"のYYYYMMDDより後である場合
-                        If Integer.Parse(CStr(CInt(ta.ToString("yyyyMMdd")))) > Integer.Parse(CStr(CInt(Microsoft.VisualBasic.Right(filename, 8)))) Then
+                        If CInt(ta.ToString("yyyyMMdd")) > CInt(Microsoft.VisualBasic.Right(filename, 8)) Then
                             ' Only folders dated strictly before the cutoff are deleted, with all
                             ' their CSV files. With LOGDAY=30, the folder from 30 days ago stays
                             ' and the one from 31 days ago goes.
