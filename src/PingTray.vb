@@ -200,8 +200,6 @@ Public Class PingTray
         Dim acnt As Long
         Dim filename As String
         Dim td As Date
-        ' The yyyyMMdd values compare correctly as integers because year, month and day run from
-        ' the most to the least significant digit.
         Dim ta As Date
         Dim files As String()
 
@@ -225,6 +223,8 @@ Public Class PingTray
                     '右8文字が数値であることを確認
                     If IsNumeric(Microsoft.VisualBasic.Right(filename, 8)) Then
                         '本日からOptionLogDay前の日付が、フォルダの"PingTray_YYYYMMDD"のYYYYMMDDより後である場合
+                        ' The yyyyMMdd values compare correctly as integers because year, month and day
+                        ' run from the most to the least significant digit.
                         If CInt(ta.ToString("yyyyMMdd")) > CInt(Microsoft.VisualBasic.Right(filename, 8)) Then
                             ' Only folders dated strictly before the cutoff are deleted, with all
                             ' their CSV files. With LOGDAY=30, the folder from 30 days ago stays
