@@ -310,7 +310,7 @@ Public Class PingTray
                 PingDescription = "一般エラーです"
             ' Unlisted codes are logged with the raw value after the prefix.
             Case Else
-                PingDescription = "エラー:" & PingCode.ToString
+                PingDescription = "エラー:" & PingCode
         End Select
 
     End Function
