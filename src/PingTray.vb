@@ -38,11 +38,10 @@ Public Class PingTray
 
         'INIファイルから文字列を取得するため、引数を設定してAPIを呼び出す
         Dim work As New System.Text.StringBuilder(256)
-        Dim ret As Long
         ' The INI path is built from the current working directory, not the program folder, and
         ' values are cut to 199 characters because nSize is 200. A missing key returns the
         ' default.
-        ret = GetPrivateProfileString(IniAppName, IniKeyName, IniDefValue, work, 200, Directory.GetCurrentDirectory() & "\PingTray.ini")
+        GetPrivateProfileString(IniAppName, IniKeyName, IniDefValue, work, 200, Directory.GetCurrentDirectory() & "\PingTray.ini")
         GetIniFileValue = Trim(work.ToString)
     End Function
 
